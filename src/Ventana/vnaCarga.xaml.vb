@@ -1,0 +1,5 @@
+Namespace Ventana
+Partial Public Class vnaCarga
+
+End Class
+End Namespace
