@@ -49,6 +49,19 @@ Class Application
     End Property
     Private Shared _RegistroServidoresBD As RegistryKey
 
+    Public Shared ReadOnly Property RegistroHCAI As RegistryKey
+        Get
+
+            If Not IsNothing(_RegistroHCAI) Then Return _RegistroHCAI
+
+            _RegistroHCAI = RegistroBRIVETIA.OpenSubKey("HCAI", True)
+            If _RegistroHCAI Is Nothing Then _RegistroHCAI = RegistroBRIVETIA.CreateSubKey("HCAI")
+
+            Return _RegistroHCAI
+        End Get
+    End Property
+    Private Shared _RegistroHCAI As RegistryKey
+
     Public Shared Property RutaInstalacion() As String
         Get
             If Not String.IsNullOrEmpty(_RutaInstalacion) Then Return _RutaInstalacion

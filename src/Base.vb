@@ -14,7 +14,7 @@ Public Class Base
     ''' set, the event is raised synchronously on its thread; otherwise on the caller's thread.
     ''' </summary>
     Public Sub _NCP(<CallerMemberName> Optional invocador As String = "")
-        If Me.Despachador IsNot Nothing Then Me.Despachador.Invoke(Sub() RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(invocador))) : Return
+        If Me.Despachador IsNot Nothing Then Me.Despachador.Invoke(DispatcherPriority.Send, New Action(Sub() RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(invocador)))) : Return
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(invocador))
     End Sub
 End Class

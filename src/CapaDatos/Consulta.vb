@@ -47,7 +47,7 @@ Public MustInherit Class ConsultaConstructor
     ''' </summary>
     Public Function Filtrar(filtros As Object) As ConsultaConstructor
         If filtros Is Nothing Then Return Me
-        If TypeOf filtros Is IronPython.Runtime.List Then
+        If TypeOf filtros Is IronPython.Runtime.PythonList Then
             Return Me
         ElseIf filtros.count < 1 Then
             Return Me

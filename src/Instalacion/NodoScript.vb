@@ -6,6 +6,13 @@ Imports GalviLin.CapaDatos
 Namespace Instalacion
     Public Class NodoScript
         Inherits NodoArchivo
+
+        Public Enum TipoScript
+            SQL = 1
+            TSQL = 1
+            Powershell = 2
+        End Enum
+
         ''' <summary>
         ''' Shared by every script, so the Despachador set by the latest Parametros call applies to
         ''' all of them.
@@ -100,7 +107,7 @@ Namespace Instalacion
                 For Each p In parametros
                     ' Late-bound, so each parameter must expose Nombre and Valor, the shape
                     ' Parametros builds.
-                    ambiente.SetVariable(p.Nombre, p.Valor)
+                    ambiente.SetVariable(CStr(p.Nombre), p.Valor)
                 Next
             End If
 

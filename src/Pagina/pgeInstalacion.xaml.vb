@@ -148,7 +148,7 @@ Namespace Pagina
                                                         End Sub)
 
                                                 'Pequeña pausa entre instalaciones
-                                                Threading.Thread.Sleep(500)
+                                                Thread.Sleep(500)
 
                                             Catch ex As Exception
                                                 'Mensaje de error
@@ -334,7 +334,7 @@ Namespace Pagina
                         Me._SYC(Sub() NodoScript.Consola.Escribir(String.Format("Tipo:       '{0}'{1}", instalacionBD.BaseDatos.Tipo.ToString(), vbNewLine)))
 
                         'Es necesaria una peque DEMORA para evitar errores con OG
-                        Threading.Thread.Sleep(500)
+                        Thread.Sleep(500)
 
 
                         'Ejecutar

@@ -47,7 +47,7 @@ Public Class vnaArchivo
     Public ReadOnly Property BasesAccess As ObjectModel.ObservableCollection(Of BaseDatos)
         Get
             ' Only the first Access server is used. With none, the binding receives Nothing.
-            Dim servidorAccess = Servidor.ServidoresBD.Where(Function(s) s.Tipo = Servidor.TipoServidor.MSAccess).FirstOrDefault
+            Dim servidorAccess = CapaDatos.Servidor.ServidoresBD.Where(Function(s) s.Tipo = CapaDatos.Servidor.TipoServidor.MSAccess).FirstOrDefault
             If servidorAccess Is Nothing Then Return Nothing
             Return New ObjectModel.ObservableCollection(Of BaseDatos)(servidorAccess.BasesDatos.Select(Function(b) b).ToList())
         End Get
@@ -61,8 +61,8 @@ Public Class vnaArchivo
             Dim lista As New List(Of BaseDatos)
             ' Every server that is not Access contributes its databases. A new collection is built
             ' on each read.
-            For Each servidorBD In Servidor.ServidoresBD
-                If servidorBD.Tipo = Servidor.TipoServidor.MSAccess Then Continue For
+            For Each servidorBD In CapaDatos.Servidor.ServidoresBD
+                If servidorBD.Tipo = CapaDatos.Servidor.TipoServidor.MSAccess Then Continue For
                 lista.AddRange(servidorBD.BasesDatos.ToArray)
             Next
             Return New ObjectModel.ObservableCollection(Of BaseDatos)(lista)

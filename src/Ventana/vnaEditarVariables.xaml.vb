@@ -82,7 +82,7 @@ Public Class vnaEditarVariables
         ' PreviewKeyDown runs before the key changes the text, so the copy waits 100 ms to pick up
         ' the edit.
         _ASC(Sub()
-                 Threading.Thread.Sleep(100)
+                 System.Threading.Thread.Sleep(100)
                  _SYC(Sub()
                           VariableSeleccionada.Instruccion = editor.Text
                       End Sub)
