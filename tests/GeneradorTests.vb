@@ -65,4 +65,28 @@ Public Class GeneradorTests
             Assert.NotNull(aplicacion.SelectSingleNode("Archivo[@Nombre='leeme.txt']"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Leer_paquete_con_carpetas_anidadas_da_cada_archivo_una_vez_con_su_ruta_del_zip()
+        Dim app As NodoAplicacion = Nothing
+        Dim archivo = Generar(CrearCarpeta("bin", "x86"), app)
+
+        Using zip = ZipFile.OpenRead(archivo)
+            Dim config As New XmlDocument
+            config.Load(zip.GetEntry("config.xrt").Open())
+            Dim directorioX = DirectCast(config.SelectSingleNode("/Instalador/Aplicacion/Directorio"), XmlElement)
+            Dim directorio = NodoFichero.CrearDirectorioXML(app, app, directorioX)
+
+            Dim rutas As New List(Of String)
+            Dim recorrer As Action(Of NodoDirectorio) = Sub(d)
+                                                          For Each f In d.Ficheros
+                                                              If TypeOf f Is NodoDirectorio Then recorrer(f) Else rutas.Add(String.Join("/", f.RutaNodos))
+                                                          Next
+                                                      End Sub
+            recorrer(directorio)
+
+            Assert.Equal({"App/bin/x86/x86.dll", "App/bin/bin.dll"}, rutas)
+            Assert.All(rutas, Sub(r) Assert.NotNull(zip.GetEntry(r)))
+        End Using
+    End Sub
 End Class

@@ -53,13 +53,13 @@ Public Class NodoAplicacion
             Next
 
             'cargar los nodos de directorio
-            For Each elementoDirectorioXML As System.Xml.XmlElement In elementoXML.GetElementsByTagName("Directorio")
+            For Each elementoDirectorioXML As System.Xml.XmlElement In elementoXML.SelectNodes("Directorio")
                 Dim elementoDirectorio = NodoFichero.CrearDirectorioXML(miAplicacion, miAplicacion, elementoDirectorioXML)
                 miAplicacion.Ficheros.Add(elementoDirectorio)
             Next
 
             'cargar los nodos de archivo
-            For Each elementoArchivoXML As System.Xml.XmlElement In elementoXML.GetElementsByTagName("Archivo")
+            For Each elementoArchivoXML As System.Xml.XmlElement In elementoXML.SelectNodes("Archivo")
                 Dim elementoArchivo As NodoArchivo
                 elementoArchivo = NodoFichero.CrearArchivoXML(miAplicacion, miAplicacion, elementoArchivoXML)
                 miAplicacion.Ficheros.Add(elementoArchivo)

@@ -146,11 +146,11 @@ Namespace Instalacion
                 Next
                 n.DirectorioScripts.Ficheros.Add(scriptNodo)
             Next
-            For Each directorioX As XmlElement In elementoXML.GetElementsByTagName("Directorio")
+            For Each directorioX As XmlElement In elementoXML.SelectNodes("Directorio")
                 Dim directorio As NodoDirectorio = CrearDirectorioXML(n, n, directorioX)
                 n.Ficheros.Add(directorio)
             Next
-            For Each archivoXML As XmlElement In elementoXML.GetElementsByTagName("Archivo")
+            For Each archivoXML As XmlElement In elementoXML.SelectNodes("Archivo")
                 Dim archivo As NodoArchivo = CrearArchivoXML(n, n, archivoXML)
                 n.Ficheros.Add(archivo)
             Next
@@ -160,13 +160,13 @@ Namespace Instalacion
         Public Shared Function CrearDirectorioXML(aplicacion As NodoAplicacion, contenedor As Nodo, elementoXML As XmlElement) As NodoDirectorio
             Dim n As New NodoDirectorio(aplicacion, contenedor, elementoXML.GetAttribute("Nombre"))
 
-            For Each directorioX As XmlElement In elementoXML.GetElementsByTagName("Directorio")
-                Dim directorio As NodoDirectorio = CrearDirectorioXML(aplicacion, aplicacion, directorioX)
+            For Each directorioX As XmlElement In elementoXML.SelectNodes("Directorio")
+                Dim directorio As NodoDirectorio = CrearDirectorioXML(aplicacion, n, directorioX)
                 n.Ficheros.Add(directorio)
             Next
 
-            For Each archivoXML As XmlElement In elementoXML.GetElementsByTagName("Archivo")
-                Dim archivo As NodoArchivo = CrearArchivoXML(aplicacion, aplicacion, archivoXML)
+            For Each archivoXML As XmlElement In elementoXML.SelectNodes("Archivo")
+                Dim archivo As NodoArchivo = CrearArchivoXML(aplicacion, n, archivoXML)
                 n.Ficheros.Add(archivo)
             Next
 
