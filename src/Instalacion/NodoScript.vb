@@ -107,7 +107,7 @@ Namespace Instalacion
                 For Each p In parametros
                     ' Late-bound, so each parameter must expose Nombre and Valor, the shape
                     ' Parametros builds.
-                    ambiente.SetVariable(CStr(p.Nombre), p.Valor)
+                    ambiente.SetVariable(p.Nombre, p.Valor)
                 Next
             End If
 
