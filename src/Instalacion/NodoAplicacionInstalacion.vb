@@ -261,7 +261,7 @@ Namespace Instalacion
                 FSRequest = WebRequest.Create(direccion)
                 FSRequest.Method = "GET"
             Else
-                Dim direccion As String = $"ftp://{servidorActual.Url}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt"
+                Dim direccion As String = $"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt"
                 FSRequest = WebRequest.Create(direccion)
                 FSRequest.Method = "RETR"
                 FSRequest.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
@@ -345,7 +345,7 @@ Namespace Instalacion
                 End If
                 Return -1
             Else
-                Dim request As WebRequest = WebRequest.Create($"ftp://{servidorActual.Url}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt")
+                Dim request As WebRequest = WebRequest.Create($"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt")
                 request.Method = "SIZE"
                 request.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
                 Dim response As WebResponse = request.GetResponse()

@@ -38,6 +38,10 @@ Partial Public Class vnaBasesDatos
     ' is resolved late-bound.
     Dim servidorBD As Servidor = sender.DataContext.Name
     Servidor.ServidoresBD.Remove(servidorBD)
+    Application.RegistroServidoresBD.DeleteSubKeyTree(servidorBD.Nombre.Replace("\", "_"), False)
+    For Each bd In servidorBD.BasesDatos
+      BaseDatos.BasesDatos.Remove(bd)
+    Next
 
     _BasesDatos = Nothing
     _NCP("BasesDatos")
@@ -47,6 +51,8 @@ Partial Public Class vnaBasesDatos
     ' The item's DataContext is the anonymous servidor/basedatos pair.
     Dim bd As BaseDatos = sender.DataContext.basedatos
     bd.Servidor.BasesDatos.Remove(bd)
+    bd.Servidor.Registro.DeleteSubKeyTree(bd.Titulo.Replace("\", "_"), False)
+    BaseDatos.BasesDatos.Remove(bd)
 
     _BasesDatos = Nothing
     _NCP("BasesDatos")
@@ -61,6 +67,7 @@ Partial Public Class vnaBasesDatos
                             dialogo.FileName,
                             Path.GetFileNameWithoutExtension(dialogo.FileName))
 
+    db.Validar()
     Servidor.ServidorAccess.Registrar()
 
     _BasesDatos = Nothing

@@ -75,7 +75,8 @@ Public Class vnaInstalacion
     ''' </summary>
     Private Sub PaginaInstalacion_InstalacionTerminada() Handles PaginaInstalacion.InstalacionTerminada
         Try
-            Finalizar.IsChecked = False
+            Instalacion.IsChecked = False
+            Finalizar.IsChecked = True
             lblSiguiente.Text = "Finalizar"
             btnSiguiente.IsEnabled = True
 
