@@ -26,7 +26,8 @@ Class Application
             If Not IsNothing(_RegistroBRIVETIA) Then Return _RegistroBRIVETIA
 
             'Se combierte la llave de solo lectura, a lectura-escritura.
-            Dim wow6432Node = Registry.LocalMachine.OpenSubKey("SOFTWARE\WOW6432Node", True)
+            ' A 32-bit Windows has no WOW6432Node; its SOFTWARE key holds the same entries.
+            Dim wow6432Node = If(Registry.LocalMachine.OpenSubKey("SOFTWARE\WOW6432Node", True), Registry.LocalMachine.OpenSubKey("SOFTWARE", True))
 
             _RegistroBRIVETIA = wow6432Node.OpenSubKey("BRIVETIA", True)
             If _RegistroBRIVETIA Is Nothing Then _RegistroBRIVETIA = wow6432Node.CreateSubKey("BRIVETIA")
@@ -253,7 +254,9 @@ Class Application
                                  MsgBox(String.Format("Me_StartUp: {0}", ex.Message))
                                  End
                              End Sub)
-
+            Else
+                MsgBox(String.Format("Me_StartUp: {0}", ex.Message))
+                End
             End If
         End Try
     End Sub
@@ -335,6 +338,7 @@ Class Application
     End Function
 
     Private Function prepararHttp(servidor As Servidor) As Boolean
+        Dim inicio = Aplicaciones.Count
         Try
             Dim url = String.Format("http://{0}:{1}/instalador/aplicaciones", servidor.Url, servidor.PuertoHttp)
             Dim texto = servidor.ObtenerCadena(url)
@@ -347,7 +351,7 @@ Class Application
                 Dim match = reg.Match(app)
                 If Not match.Success Then
                     MsgBox(String.Format("Ocurrión un error interno en: {0}, se intentará conectar con otro servidor.", servidor.Nombre))
-                    Return False
+                    Exit Try
                 End If
                 Dim nombre_plan = match.Groups(1).Value
                 Dim nodoApp As New NodoAplicacion(nombre_plan)
@@ -360,6 +364,8 @@ Class Application
         Catch ex As Exception
         End Try
 
+        ' What this server added before failing is taken out, so the next server starts clean.
+        While Aplicaciones.Count > inicio : Aplicaciones.RemoveAt(inicio) : End While
         Return False
     End Function
 
@@ -369,6 +375,7 @@ Class Application
         req.Credentials = New NetworkCredential(servidor.Usuario, servidor.Contraseña)
 
         Dim res As WebResponse
+        Dim inicio = Aplicaciones.Count
         Try
             res = req.GetResponse
         Catch ex As Exception
@@ -404,7 +411,10 @@ Class Application
 
             Return True
         Catch ex As Exception
+            While Aplicaciones.Count > inicio : Aplicaciones.RemoveAt(inicio) : End While
             Return False
+        Finally
+            res.Close()
         End Try
     End Function
 

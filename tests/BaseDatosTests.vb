@@ -35,7 +35,7 @@ Public Class BaseDatosTests
             Assert.Equal("True", clave.GetValue("usar"))
             Assert.Equal("True", clave.GetValue("valido"))
             Assert.Equal("ventas_norte", clave.GetValue("nombre"))
-            Assert.Equal("Ventas_Norte", clave.GetValue("titulo"))
+            Assert.Equal("Ventas\Norte", clave.GetValue("titulo"))
 
             Dim leida As New BaseDatos(clave, servidor)
             leida.Validar()
@@ -43,7 +43,7 @@ Public Class BaseDatosTests
             Assert.True(leida.Usar)
             Assert.True(leida.Valido)
             Assert.Equal("ventas_norte", leida.Nombre)
-            Assert.Equal("Ventas_Norte", leida.Titulo)
+            Assert.Equal("Ventas\Norte", leida.Titulo)
         Finally
             Registry.CurrentUser.DeleteSubKeyTree(ruta, False)
         End Try

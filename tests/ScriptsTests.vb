@@ -36,10 +36,10 @@ Public Class ScriptsTests
         Dim script As New NodoScript(app, app, "Prueba", 3, "")
         Dim variable As New NodoScriptVariable(script, NodoScriptVariable.TipoVariable.Sql, "total", "select 1")
         script.Variables.Add(variable)
-        Dim bd As New BaseDatos With {.Titulo = "Ventas"}
+        Dim bd As New BaseDatos With {.Titulo = "Ventas", .Tipo = BaseDatos.TipoBaseDatos.MSSqlServer}
 
         Dim err As Exception = Nothing
-        NodoScript.EjecutarPython("CLA.Escribir('%s en %s con %s' % (RTE.Nombre, BD.Titulo, VAR_total.Nombre))", err, script.Parametros(bd, Nothing))
+        NodoScript.Ejecutar(script.Tipo, "CLA.Escribir('%s en %s con %s' % (RTE.Nombre, BD.Titulo, VAR_total.Nombre))", err, script.Parametros(bd, Nothing))
         Assert.Null(err)
         Assert.Contains("Prueba en Ventas con total", NodoScript.Consola.Salida)
 
@@ -47,6 +47,11 @@ Public Class ScriptsTests
         Assert.Contains("falla", err.Message)
         Assert.Null(NodoScriptVariable.BaseDatosActual)
         Assert.Null(variable.Escalar())
+
+        ' A TSQL script goes to the database (here one with no connection), not to Python.
+        err = Nothing
+        NodoScript.Ejecutar(NodoScript.TipoScript.TSQL, "delete from temporal", err, script.Parametros(bd, Nothing))
+        Assert.Contains("EjecutarComando", err.StackTrace)
     End Sub
 
     <Fact>

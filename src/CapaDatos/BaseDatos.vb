@@ -279,18 +279,20 @@ Public Class BaseDatos
 
     ''' <summary>
     ''' The default 1 equals CommandType.Text. The connection is opened for this call and closed
-    ''' after it.
+    ''' after it, even when the statement fails.
     ''' </summary>
     Public Function EjecutarComando(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As Integer
         Conectar()
         Dim r As Integer = 0
 
-        Using comm = Comando(sql, parametros, tipoComando)
-            comm.CommandTimeout = 3600      ' Una hora máximo de espera.
-            r = comm.ExecuteNonQuery()
-        End Using
-
-        Desconectar()
+        Try
+            Using comm = Comando(sql, parametros, tipoComando)
+                comm.CommandTimeout = 3600      ' Una hora máximo de espera.
+                r = comm.ExecuteNonQuery()
+            End Using
+        Finally
+            Desconectar()
+        End Try
         Return r
     End Function
 
@@ -298,19 +300,21 @@ Public Class BaseDatos
         Conectar()
         Dim r As Object = Nothing
 
-        Using comm = Comando(sql, parametros, tipoComando)
-            comm.CommandTimeout = 3600      ' Una hora máximo de espera.
-            r = comm.ExecuteScalar()
-        End Using
-
-        Desconectar()
+        Try
+            Using comm = Comando(sql, parametros, tipoComando)
+                comm.CommandTimeout = 3600      ' Una hora máximo de espera.
+                r = comm.ExecuteScalar()
+            End Using
+        Finally
+            Desconectar()
+        End Try
         Return r
     End Function
 
     ''' <summary>
     ''' The connection is left open because the returned reader still reads from it.
     ''' </summary>
-    Public Function EjecutarLector(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As SqlDataReader
+    Public Function EjecutarLector(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As Data.Common.DbDataReader
         Conectar()
         ' Se crea el comando para el tipo de consultas.
         Dim comm = Comando(sql, parametros, tipoComando)
@@ -322,10 +326,13 @@ Public Class BaseDatos
     Public Function CrearTablaMemoria(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As DataTable
         Conectar()
         ' Se crea el comando para el tipo de consultas.
-        Dim comm = Comando(sql, parametros, tipoComando)
-        Dim adp As New SqlDataAdapter(comm)
         Dim dtb As New DataTable()
-        adp.Fill(dtb)
+        Using comm = Comando(sql, parametros, tipoComando)
+            Using adp As Data.Common.DbDataAdapter = If(Tipo = TipoBaseDatos.MSSqlServer, New SqlDataAdapter(comm), New OleDb.OleDbDataAdapter(comm))
+                adp.Fill(dtb)
+            End Using
+        End Using
+        Desconectar()
         Return dtb
     End Function
 
@@ -350,7 +357,7 @@ Public Class BaseDatos
         _Registro.SetValue("valido", Valido)
 
         If Nombre IsNot Nothing Then _Registro.SetValue("nombre", Nombre)
-        If Titulo IsNot Nothing Then _Registro.SetValue("titulo", Titulo.Replace("\", "_"))
+        If Titulo IsNot Nothing Then _Registro.SetValue("titulo", Titulo)
     End Sub
 
 

@@ -145,6 +145,7 @@ Public Class Servidor
             Dim bd As BaseDatos = BasesDatos.SingleOrDefault(Function(base) UCase(base.Nombre) = UCase(claveNombre))
             If bd IsNot Nothing Then
                 bd.Usar = clave.GetValue("usar")
+                clave.Close()
             Else
                 bd = New BaseDatos(clave, Me)
                 Me.BasesDatos.Add(bd)

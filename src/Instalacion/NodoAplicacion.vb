@@ -33,17 +33,17 @@ Public Class NodoAplicacion
             For Each elementoScriptXML As System.Xml.XmlElement In elementoXML.GetElementsByTagName("Script")
                 Dim elementoScript As NodoScript
 
-                ' Each Script needs an Instruccion child. If there is none, the indexer returns
+                ' Each Script needs an Instruccion child. If there is none, SelectSingleNode returns
                 ' Nothing and InnerText throws.
                 elementoScript = New NodoScript(miAplicacion, miAplicacion,
                                                    elementoScriptXML.GetAttribute("Nombre"),
-                                                   NodoScript.TipoScript.SQL,
-                                                   elementoScriptXML.GetElementsByTagName("Instruccion")(0).InnerText)
+                                                   Val(elementoScriptXML.GetAttribute("Tipo")),
+                                                   elementoScriptXML.SelectSingleNode("Instruccion").InnerText)
                 For Each elementoSqlVariableXML As System.Xml.XmlElement In elementoScriptXML.GetElementsByTagName("Variable")
                     elementoScript.Variables.Add(
                         New NodoScriptVariable(
                                 elementoScript,
-                                NodoScriptVariable.TipoVariable.Sql,
+                                Val(elementoSqlVariableXML.GetAttribute("Tipo")),
                                  elementoSqlVariableXML.GetAttribute("Nombre"),
                                  elementoSqlVariableXML.GetElementsByTagName("Instruccion")(0).InnerText))
                 Next

@@ -218,6 +218,7 @@ Namespace Instalacion
             Dim responseStream As Stream = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(responseStream)
             Dim content As String = reader.ReadToEnd()
+            response.Close()
             Dim carpetas() = content.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             carpetas = carpetas.Where(Function(n) n.StartsWith("ver_")).ToArray
             For Each version As String In carpetas
@@ -234,6 +235,7 @@ Namespace Instalacion
             Dim responseStream As Stream = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(responseStream)
             Dim content As String = reader.ReadToEnd()
+            response.Close()
             Dim doc As New XmlDocument()
             doc.XmlResolver = Nothing
             doc.LoadXml(content)
@@ -352,6 +354,7 @@ Namespace Instalacion
                 Dim responseStream As Stream = response.GetResponseStream()
                 Dim reader As StreamReader = New StreamReader(responseStream)
                 Dim content As String = reader.ReadToEnd()
+                response.Close()
                 Return response.ContentLength
             End If
         End Function

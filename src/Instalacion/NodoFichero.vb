@@ -37,14 +37,14 @@ Namespace Instalacion
             If TypeOf Me Is NodoArchivo Then
                 Dim archivo = DirectCast(Me, NodoArchivo)
                 Dim entrada = zip.CreateEntry(rutaCompleta, CompressionLevel.Optimal)
-                Dim aep As IO.Stream = entrada.Open()
-                ' Reads from RutaLocal, so it must be set. CargarDirectorio sets it, but nodes
-                ' built from XML do not.
-                Dim fs As IO.FileStream = IO.File.OpenRead(Me.RutaLocal)
-                fs.CopyTo(aep)
-                aep.Flush()
-                aep.Dispose()
-                fs.Dispose()
+                Using aep As IO.Stream = entrada.Open()
+                    ' Reads from RutaLocal, so it must be set. CargarDirectorio sets it, but nodes
+                    ' built from XML do not.
+                    Using fs As IO.FileStream = IO.File.OpenRead(Me.RutaLocal)
+                        fs.CopyTo(aep)
+                        aep.Flush()
+                    End Using
+                End Using
                 ' Fires once per file and never for folders, so the number of calls matches
                 ' TotalArchivos.
                 If Me.Aplicacion.MetodoProgreso IsNot Nothing Then
@@ -138,11 +138,11 @@ Namespace Instalacion
             n.Obligada = elementoXML.GetAttribute("Obligada")
 
             For Each scriptX As XmlElement In elementoXML.GetElementsByTagName("Script")
-                ' The script type is always 3 and every variable is Sql, whatever Tipo says. A
-                ' Script without an Instruccion element fails here.
-                Dim scriptNodo = New NodoScript(n, n, scriptX.GetAttribute("Nombre"), 3, scriptX.GetElementsByTagName("Instruccion")(0).InnerText)
+                ' Script and variable types come from their Tipo attributes, as ImportarScripts
+                ' reads them. A Script without its own Instruccion element fails here.
+                Dim scriptNodo = New NodoScript(n, n, scriptX.GetAttribute("Nombre"), Val(scriptX.GetAttribute("Tipo")), scriptX.SelectSingleNode("Instruccion").InnerText)
                 For Each variableX As XmlElement In scriptX.GetElementsByTagName("Variable")
-                    scriptNodo.Variables.Add(New NodoScriptVariable(scriptNodo, NodoScriptVariable.TipoVariable.Sql, variableX.GetAttribute("Nombre"), variableX.GetElementsByTagName("Instruccion")(0).InnerText))
+                    scriptNodo.Variables.Add(New NodoScriptVariable(scriptNodo, Val(variableX.GetAttribute("Tipo")), variableX.GetAttribute("Nombre"), variableX.GetElementsByTagName("Instruccion")(0).InnerText))
                 Next
                 n.DirectorioScripts.Ficheros.Add(scriptNodo)
             Next

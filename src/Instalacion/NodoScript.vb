@@ -136,6 +136,15 @@ Namespace Instalacion
 
         End Function
 
+        ''' <summary>
+        ''' Runs a script by its type. TSQL text goes to the BD parameter's EjecutarComando, through
+        ''' EjecutarPython so the time and errors come back the same way; other types run as Python.
+        ''' </summary>
+        Public Shared Function Ejecutar(tipo As Integer, script As String, ByRef exc As Exception, ParamArray parametros() As Object) As String
+            If tipo <> TipoScript.TSQL Then Return EjecutarPython(script, exc, parametros)
+            Return EjecutarPython("BD.EjecutarComando(SQL)", exc, parametros.Concat(New Object() {New With {.Nombre = "SQL", .Valor = script}}).ToArray())
+        End Function
+
 
         Public Shared Function XMLScripts(aplicacion As NodoAplicacion, documento As XmlDocument) As XmlElement
             Dim elementoScripts As XmlElement = documento.CreateElement("Scripts")
@@ -147,9 +156,8 @@ Namespace Instalacion
                 Dim xmlNodo As XmlElement = documento.CreateElement("Script")
                 elementoScripts.AppendChild(xmlNodo)
 
-                ' The script's Instruccion is appended before Variables. Readers take
-                ' GetElementsByTagName("Instruccion")(0), which matches at any depth, so they get
-                ' this one rather than a variable's.
+                ' The script's Instruccion is appended before Variables. Readers take the
+                ' Script's own Instruccion child, not a variable's.
                 Dim xmlNodoInstruccion As XmlElement = documento.CreateElement("Instruccion")
                 xmlNodo.AppendChild(xmlNodoInstruccion)
                 xmlNodoInstruccion.InnerText = scriptNodo.Instruccion
@@ -196,7 +204,7 @@ Namespace Instalacion
                 ' Val returns 0 for a missing or non-numeric Tipo, which falls to the default icon
                 ' and "txt".
                 Dim nST As Integer = Val(scriptX.GetAttribute("Tipo"))
-                Dim nSI As String = scriptX.GetElementsByTagName("Instruccion")(0).InnerText
+                Dim nSI As String = scriptX.SelectSingleNode("Instruccion").InnerText
                 Dim scriptNodo = New NodoScript(aplicacion, aplicacion, nSN, nST, nSI)
                 aplicacion.DirectorioScripts.Ficheros.Add(scriptNodo)
 

@@ -97,7 +97,7 @@ Namespace Instalacion
         ''' <summary>
         ''' The reader comes straight from EjecutarLector; this member does not close it.
         ''' </summary>
-        Public Function Lector(Optional parametros As Object = Nothing) As SqlClient.SqlDataReader
+        Public Function Lector(Optional parametros As Object = Nothing) As Data.Common.DbDataReader
             If BaseDatosActual Is Nothing Then Return Nothing
             Return BaseDatosActual.EjecutarLector(Me.Instruccion, parametros, CommandType.Text)
         End Function

@@ -83,7 +83,7 @@ Namespace My
             Private Shared Function Create__Instance__(Of T As {New, Global.System.Windows.Window})(ByVal Instance As T) As T
                 ' An existing instance is returned as is. Otherwise the type is marked as under
                 ' construction, so a My.Windows access from that window's own constructor throws
-                ' instead of recursing.
+                ' instead of recursing; the mark is removed once the constructor returns.
                 If Instance Is Nothing Then
                     If s_WindowBeingCreated IsNot Nothing Then
                         If s_WindowBeingCreated.ContainsKey(GetType(T)) Then
@@ -95,7 +95,11 @@ Namespace My
                     End If
 
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return Instance
                 End If

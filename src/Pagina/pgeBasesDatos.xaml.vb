@@ -27,10 +27,10 @@ Namespace Pagina
             Dim ventana As New Ventana.vnaBasesDatos
             ventana.ShowDialog()
             ' The dialog may have changed the servers, so bindings must read both properties
-            ' again.
+            ' again. The selection is queued after those notifications, so it applies to the new list.
             Me._NCP("Servidores")
             Me._NCP("LeyendaVisibilidad")
-            Me.lstServidores.SelectedIndex = 0
+            Me._SYC(Sub() Me.lstServidores.SelectedIndex = 0)
         End Sub
 
         Private Sub pge_Loaded(sender As Object, e As RoutedEventArgs)

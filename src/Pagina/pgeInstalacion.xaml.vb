@@ -58,10 +58,10 @@ Namespace Pagina
             'Registro
             Dim registro As Microsoft.Win32.RegistryKey = Application.RegistroHCAI
             ' If the registry already holds a folder, it replaces Application.RutaInstalacion. If
-            ' not, the current folder is written with a Dependencias subfolder; for example,
-            ' "C:\App" gives "C:\App\Dependencias".
+            ' not, or it holds an empty one, the current folder is written with a Dependencias
+            ' subfolder; for example, "C:\App" gives "C:\App\Dependencias".
             Dim ruta As Object = registro.GetValue("directorio_instalacion")
-            If (ruta Is Nothing) Then
+            If (String.IsNullOrEmpty(ruta)) Then
                 Dim rutaInstalacion As String = If(Not String.IsNullOrEmpty(Application.RutaInstalacion), Application.RutaInstalacion, "")
                 Dim RutaDependencias As String = If(String.IsNullOrEmpty(rutaInstalacion), "", IO.Path.Combine(rutaInstalacion, "Dependencias"))
 
@@ -75,8 +75,8 @@ Namespace Pagina
                 Application.RutaInstalacion = CStr(ruta)
             End If
 
-            ' When both sources are empty, the registry has already received empty strings, and
-            ' End stops the whole process.
+            ' When both sources are empty, the registry has already received empty strings, which
+            ' the next run treats as unset, and End stops the whole process.
             If (String.IsNullOrEmpty(Application.RutaInstalacion)) Then
                 MsgBox("No se ha configurado la ruta de instalación")
                 End
@@ -163,7 +163,7 @@ Namespace Pagina
                                         Dim ruta_carpeta As String = IO.Path.Combine(Application.RutaInstalacion, "_log_instalacion")
                                         ' Two runs in the same minute give the same name, and
                                         ' WriteAllText replaces the earlier log.
-                                        Dim ruta_archivo As String = IO.Path.Combine(ruta_carpeta, String.Format("log_{0}.txt", Format(Now, "dd-MM-yyy_hh-mm")))
+                                        Dim ruta_archivo As String = IO.Path.Combine(ruta_carpeta, String.Format("log_{0}.txt", Format(Now, "dd-MM-yyy_HH-mm")))
 
                                         If (IO.Directory.Exists(ruta_carpeta) = False) Then
                                             IO.Directory.CreateDirectory(ruta_carpeta)
@@ -225,26 +225,27 @@ Namespace Pagina
                     Dim entrada As ZipArchiveEntry = archivoZip.GetEntry(String.Join("/", archivo.RutaNodos))
 
                     'Extraer archivo
-                    Dim archivoZipStream As IO.Stream = entrada.Open()
+                    Using archivoZipStream As IO.Stream = entrada.Open()
 
-                    If (IO.Directory.Exists(directorio) = False) Then
-                        IO.Directory.CreateDirectory(directorio)
-                    End If
+                        If (IO.Directory.Exists(directorio) = False) Then
+                            IO.Directory.CreateDirectory(directorio)
+                        End If
 
-                    ' FileMode.Create truncates any file already there.
-                    Using archivoFinalStream As New IO.FileStream(ruta, IO.FileMode.Create)
-                        Dim valor As Integer = archivoZipStream.ReadByte()
-                        While valor <> -1
-                            archivoFinalStream.WriteByte(CType(valor, Byte))
-                            valor = archivoZipStream.ReadByte()
+                        ' FileMode.Create truncates any file already there.
+                        Using archivoFinalStream As New IO.FileStream(ruta, IO.FileMode.Create)
+                            Dim valor As Integer = archivoZipStream.ReadByte()
+                            While valor <> -1
+                                archivoFinalStream.WriteByte(CType(valor, Byte))
+                                valor = archivoZipStream.ReadByte()
 
-                            ' Progress grows by one per byte copied. Over a whole application it
-                            ' reaches the BTamaño total.
-                            Me.aplicacionActual.Instalacion.BProgreso += 1
-                        End While
+                                ' Progress grows by one per byte copied. Over a whole application it
+                                ' reaches the BTamaño total.
+                                Me.aplicacionActual.Instalacion.BProgreso += 1
+                            End While
 
-                        archivoZipStream.Flush()
-                        archivoZipStream.Close()
+                            archivoZipStream.Flush()
+                            archivoZipStream.Close()
+                        End Using
                     End Using
                 Else
                     'Contabilizar los Bytes en el progreso
@@ -287,7 +288,7 @@ Namespace Pagina
                     config.InstallationFlags = System.EnterpriseServices.InstallationFlags.FindOrCreateTargetApplication
                     registrador.InstallAssemblyFromConfig(config)
                 Catch ex As Exception
-
+                    Me._SYC(Sub() aplicacion.Errores.Add([String].Format("{0}: {1}", nombre, ex.Message)))
                 End Try
             Next
 
@@ -296,10 +297,9 @@ Namespace Pagina
                 Try
                     Dim ruta As String = IO.Path.Combine(Application.RutaInstalacion, String.Join("\", archivo.RutaNodos))
                     Dim registrador As New System.EnterpriseServices.Internal.Publish
-                    ' GAC failures are swallowed as well.
                     registrador.GacInstall(ruta)
                 Catch ex As Exception
-
+                    Me._SYC(Sub() aplicacion.Errores.Add([String].Format("{0}: {1}", archivo.Nombre, ex.Message)))
                 End Try
             Next
         End Sub
@@ -341,7 +341,7 @@ Namespace Pagina
                         Dim ex As Exception = Nothing
                         ' The error comes back through ex rather than being thrown, so it is
                         ' rethrown here to reach the catch below.
-                        tiempo = NodoScript.EjecutarPython(instruccion, ex, parametros)
+                        tiempo = NodoScript.Ejecutar(script.Tipo, instruccion, ex, parametros)
                         If (ex Is Nothing = False) Then
                             Throw ex
                         End If

@@ -179,6 +179,7 @@ Public Class vnaArchivo
         ' Packaging runs on a worker thread so the window keeps repainting while the progress bar
         ' moves. pbCarga belongs to the UI thread, so every update goes through Dispatcher.Invoke.
         Dim hilo As New System.Threading.Thread(Sub(archivo)
+                                                    Try
                                                     Using outFile As New FileStream(CStr(archivo), FileMode.Create)
                                                         Using zip As New ZipArchive(outFile, ZipArchiveMode.Create)
 
@@ -230,6 +231,14 @@ Public Class vnaArchivo
                                                                              brdCarga.Visibility = Visibility.Visible
                                                                              Me.Close()
                                                                          End Sub)
+                                                    Catch ex As Exception
+                                                        ' A failure while packaging clears the overlay and is
+                                                        ' reported, instead of ending the whole program.
+                                                        Me.Dispatcher.Invoke(Sub()
+                                                                                 brdCarga.Visibility = Visibility.Collapsed
+                                                                                 MsgBox(String.Format("Generar: {0}", ex.Message))
+                                                                             End Sub)
+                                                    End Try
                                                 End Sub)
         hilo.Start(sfd.FileName)
     End Sub

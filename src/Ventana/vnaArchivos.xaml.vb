@@ -41,6 +41,7 @@ Partial Public Class vnaArchivos
             End If
 
             Dim entry = zipArchivo.GetEntry(y.RutaZip)
+            If entry Is Nothing Then Throw New FileNotFoundException(String.Format("{0} no está en {1}", y.RutaZip, x.ArchivoZip))
             entry.ExtractToFile(y.ArchivoLocal, True)
           Next
         End Using

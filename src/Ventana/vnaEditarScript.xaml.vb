@@ -94,9 +94,10 @@ Public Class vnaEditarScript
         ' Stays at this text when the run fails before a time is returned, so the "Termina En"
         ' line still prints.
         Dim BasedeDatos As String = "000m 00s 000ms"
-        ' The editor text and parameters are read here, outside the lambda, so the run uses the
-        ' unsaved editor text.
+        ' The editor text, script type and parameters are read here, outside the lambda, so the
+        ' run uses the unsaved editor text.
         Dim TipoE As String = editor.Text
+        Dim TipoS As Integer = Script.Tipo
         Dim Parametros = Script.Parametros(sender.DataContext, Me.Dispatcher)
         _ASC(Sub()
                  Try
@@ -111,7 +112,7 @@ Public Class vnaEditarScript
                      System.Threading.Thread.Sleep(500)
 
                      err = Nothing
-                     BasedeDatos = NodoScript.EjecutarPython(TipoE, err, Parametros)
+                     BasedeDatos = NodoScript.Ejecutar(TipoS, TipoE, err, Parametros)
                      ' The error comes back through the argument, so it is thrown here to reach
                      ' the Catch, which reports it and the elapsed time.
                      If err IsNot Nothing Then Throw err
