@@ -223,6 +223,7 @@ Namespace Pagina
                 ' An existing file is kept unless SobreEscribir is set.
                 If (IO.File.Exists(ruta) = False OrElse archivo.SobreEscribir) Then
                     Dim entrada As ZipArchiveEntry = archivoZip.GetEntry(String.Join("/", archivo.RutaNodos))
+                    If entrada Is Nothing Then Throw New IO.FileNotFoundException(String.Format("{0} no está en el paquete", String.Join("/", archivo.RutaNodos)))
 
                     'Extraer archivo
                     Using archivoZipStream As IO.Stream = entrada.Open()
@@ -250,6 +251,7 @@ Namespace Pagina
                 Else
                     'Contabilizar los Bytes en el progreso
                     Dim entrada As ZipArchiveEntry = archivoZip.GetEntry(String.Join("/", archivo.RutaNodos))
+                    If entrada Is Nothing Then Throw New IO.FileNotFoundException(String.Format("{0} no está en el paquete", String.Join("/", archivo.RutaNodos)))
                     ' A skipped file still adds its uncompressed length, so progress reaches
                     ' BTamaño without copying.
                     Dim longitud As Long = entrada.Length
