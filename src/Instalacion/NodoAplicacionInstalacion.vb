@@ -254,16 +254,16 @@ Namespace Instalacion
             If _VersionSeleccionada Is Nothing Then
                 Me.VersionSeleccionada = VersionDefecto
             End If
-            Me.Aplicacion.Instalacion.BTamaño = tamañoFtp()
+            Me.Aplicacion.Instalacion.BTamaño = tamañoZip()
             Me.Aplicacion.Instalacion.BProgreso = 0
-            Dim VersionSeleccionada As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
+            Dim carpetaVersion As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
             Dim FSRequest As WebRequest = Nothing
             If servidorActual.Tipo = Servidor.TipoServidor.Http Then
-                Dim direccion As String = $"http://{servidorActual.Url}:{servidorActual.PuertoHttp}/instalador/repositorio/{NombreFTP}/{VersionSeleccionada}"
+                Dim direccion As String = $"http://{servidorActual.Url}:{servidorActual.PuertoHttp}/instalador/repositorio/{NombreFTP}/{carpetaVersion}"
                 FSRequest = WebRequest.Create(direccion)
                 FSRequest.Method = "GET"
             Else
-                Dim direccion As String = $"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt"
+                Dim direccion As String = $"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{carpetaVersion}/Instalador.zrt"
                 FSRequest = WebRequest.Create(direccion)
                 FSRequest.Method = "RETR"
                 FSRequest.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
@@ -289,9 +289,9 @@ Namespace Instalacion
             default_stream.Close()
             read_stream.Close()
 
-            Dim ny As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
+            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
 
-            Me.Aplicacion.CargarXml(ny)
+            Me.Aplicacion.CargarXml(elementoAplicacion)
 
             response.Close()
             response.Dispose()
@@ -299,8 +299,8 @@ Namespace Instalacion
         End Function
         'Version Provisional
         Public Function _DescargarZip(servidor As String, usuario As String, contraseña As String) As ZipArchive
-            Dim VersionSeleccionada As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
-            Dim FSRequest As WebRequest = WebRequest.Create($"ftp://{servidor}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt")
+            Dim carpetaVersion As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
+            Dim FSRequest As WebRequest = WebRequest.Create($"ftp://{servidor}/{NombreFTP}/{carpetaVersion}/Instalador.zrt")
             FSRequest.Method = "RETR"
             FSRequest.Credentials = New NetworkCredential(usuario, contraseña)
             Dim response As WebResponse = FSRequest.GetResponse()
@@ -325,29 +325,29 @@ Namespace Instalacion
             default_stream.Close()
             read_stream.Close()
 
-            Dim ny As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
+            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
 
-            Me.Aplicacion.CargarXml(ny)
+            Me.Aplicacion.CargarXml(elementoAplicacion)
 
             Return archive
         End Function
 
-        Private Function tamañoFtp() As Integer
-            Dim VersionSeleccionada As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
+        Private Function tamañoZip() As Integer
+            Dim carpetaVersion As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
             If servidorActual.Tipo = Servidor.TipoServidor.Http Then
-                Dim direccion As String = $"http://{servidorActual.Url}:{servidorActual.PuertoHttp}/instalador/repositorio/{NombreFTP}/{VersionSeleccionada}"
+                Dim direccion As String = $"http://{servidorActual.Url}:{servidorActual.PuertoHttp}/instalador/repositorio/{NombreFTP}/{carpetaVersion}"
                 Dim request As HttpWebRequest = WebRequest.Create(direccion)
                 request.Method = "HEAD"
                 Dim response As HttpWebResponse = request.GetResponse()
                 If response.StatusCode = HttpStatusCode.OK Then
-                    Dim [long] As Long = response.ContentLength
+                    Dim longitud As Long = response.ContentLength
                     response.Close()
                     response.Dispose()
-                    Return [long]
+                    Return longitud
                 End If
                 Return -1
             Else
-                Dim request As WebRequest = WebRequest.Create($"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{VersionSeleccionada}/Instalador.zrt")
+                Dim request As WebRequest = WebRequest.Create($"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{carpetaVersion}/Instalador.zrt")
                 request.Method = "SIZE"
                 request.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
                 Dim response As WebResponse = request.GetResponse()

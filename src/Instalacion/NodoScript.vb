@@ -200,22 +200,22 @@ Namespace Instalacion
             End If
 
             For Each scriptX As XmlElement In documento.GetElementsByTagName("Script")
-                Dim nSN As String = scriptX.GetAttribute("Nombre")
+                Dim nombre As String = scriptX.GetAttribute("Nombre")
                 ' Val returns 0 for a missing or non-numeric Tipo, which falls to the default icon
                 ' and "txt".
-                Dim nST As Integer = Val(scriptX.GetAttribute("Tipo"))
-                Dim nSI As String = scriptX.SelectSingleNode("Instruccion").InnerText
-                Dim scriptNodo = New NodoScript(aplicacion, aplicacion, nSN, nST, nSI)
+                Dim tipo As Integer = Val(scriptX.GetAttribute("Tipo"))
+                Dim instruccion As String = scriptX.SelectSingleNode("Instruccion").InnerText
+                Dim scriptNodo = New NodoScript(aplicacion, aplicacion, nombre, tipo, instruccion)
                 aplicacion.DirectorioScripts.Ficheros.Add(scriptNodo)
 
                 Dim xmlVariables As XmlNodeList = scriptX.GetElementsByTagName("Variables")
                 If xmlVariables.Count > 0 Then
                     For Each variableX As XmlElement In DirectCast(xmlVariables(0), XmlElement).GetElementsByTagName("Variable")
-                        Dim vT As String = Val(variableX.GetAttribute("Tipo"))
-                        Dim vN As String = variableX.GetAttribute("Nombre")
-                        Dim vI As String = variableX.GetElementsByTagName("Instruccion")(0).InnerText
-                        Dim vNodo As New NodoScriptVariable(scriptNodo, vT, vN, vI)
-                        scriptNodo.Variables.Add(vNodo)
+                        Dim tipoVariable As Integer = Val(variableX.GetAttribute("Tipo"))
+                        Dim nombreVariable As String = variableX.GetAttribute("Nombre")
+                        Dim instruccionVariable As String = variableX.GetElementsByTagName("Instruccion")(0).InnerText
+                        Dim variable As New NodoScriptVariable(scriptNodo, tipoVariable, nombreVariable, instruccionVariable)
+                        scriptNodo.Variables.Add(variable)
 
                     Next
                 End If

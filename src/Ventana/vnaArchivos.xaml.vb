@@ -21,46 +21,46 @@ Partial Public Class vnaArchivos
       Application.RegistroHCAI.SetValue("directorio_instalacion", pathInstalacion)
       Application.RegistroHCAI.SetValue("directorio_dependencias", String.Format("{0}\Dependencias", pathInstalacion))
 
-      For Each x In Aplicaciones
+      For Each aplicacion In Aplicaciones
         ' FileMode.Open throws if the zip is missing, and the outer Catch then stops all remaining
         ' packages.
-        Using stream As New System.IO.FileStream(x.ArchivoZip, IO.FileMode.Open)
+        Using stream As New System.IO.FileStream(aplicacion.ArchivoZip, IO.FileMode.Open)
           Dim zipArchivo As New ZipArchive(stream)
 
-          For Each y In x.Archivos
+          For Each archivo In aplicacion.Archivos
             ' An existing file is kept unless SE is set; with SE it is overwritten.
-            If File.Exists(y.ArchivoLocal) AndAlso Not y.SE Then
+            If File.Exists(archivo.ArchivoLocal) AndAlso Not archivo.SE Then
               Continue For
             End If
 
-            Dim carpeta = Path.GetDirectoryName(y.ArchivoLocal)
+            Dim carpeta = Path.GetDirectoryName(archivo.ArchivoLocal)
             ' ExtractToFile needs the folder to exist; CreateDirectory also builds any missing
             ' parent folders.
             If Not Directory.Exists(carpeta) Then
               Directory.CreateDirectory(carpeta)
             End If
 
-            Dim entry = zipArchivo.GetEntry(y.RutaZip)
-            If entry Is Nothing Then Throw New FileNotFoundException(String.Format("{0} no está en {1}", y.RutaZip, x.ArchivoZip))
-            entry.ExtractToFile(y.ArchivoLocal, True)
+            Dim entry = zipArchivo.GetEntry(archivo.RutaZip)
+            If entry Is Nothing Then Throw New FileNotFoundException(String.Format("{0} no está en {1}", archivo.RutaZip, aplicacion.ArchivoZip))
+            entry.ExtractToFile(archivo.ArchivoLocal, True)
           Next
         End Using
       Next
 
       'Registro Componentes
-      For Each x In Aplicaciones
+      For Each aplicacion In Aplicaciones
         ' Registration starts only after every package is extracted, so each component's files are
         ' already on disk.
-        For Each y In x.Archivos
-          If y.RC Then
+        For Each archivo In aplicacion.Archivos
+          If archivo.RC Then
             Dim registroHelper As New RegistrationHelper
-            Dim carpeta = Path.GetDirectoryName(y.ArchivoLocal)
+            Dim carpeta = Path.GetDirectoryName(archivo.ArchivoLocal)
             ' The COM+ application takes the file name without its extension, e.g. "C:\X\Comp.dll"
             ' gives "Comp". An existing application with that name is reused.
-            Dim app = Path.GetFileNameWithoutExtension(y.ArchivoLocal)
+            Dim app = Path.GetFileNameWithoutExtension(archivo.ArchivoLocal)
             Dim config As New RegistrationConfig With {
                 .Application = app,
-                .AssemblyFile = y.ArchivoLocal,
+                .AssemblyFile = archivo.ArchivoLocal,
                 .InstallationFlags = InstallationFlags.FindOrCreateTargetApplication
               }
 

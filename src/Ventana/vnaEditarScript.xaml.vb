@@ -93,11 +93,11 @@ Public Class vnaEditarScript
     Private Sub MenuItemProbar_Click(sender As Object, e As RoutedEventArgs)
         ' Stays at this text when the run fails before a time is returned, so the "Termina En"
         ' line still prints.
-        Dim BasedeDatos As String = "000m 00s 000ms"
+        Dim tiempo As String = "000m 00s 000ms"
         ' The editor text, script type and parameters are read here, outside the lambda, so the
         ' run uses the unsaved editor text.
-        Dim TipoE As String = editor.Text
-        Dim TipoS As Integer = Script.Tipo
+        Dim instruccion As String = editor.Text
+        Dim tipo As Integer = Script.Tipo
         Dim Parametros = Script.Parametros(sender.DataContext, Me.Dispatcher)
         _ASC(Sub()
                  Try
@@ -112,15 +112,15 @@ Public Class vnaEditarScript
                      System.Threading.Thread.Sleep(500)
 
                      err = Nothing
-                     BasedeDatos = NodoScript.Ejecutar(TipoS, TipoE, err, Parametros)
+                     tiempo = NodoScript.Ejecutar(tipo, instruccion, err, Parametros)
                      ' The error comes back through the argument, so it is thrown here to reach
                      ' the Catch, which reports it and the elapsed time.
                      If err IsNot Nothing Then Throw err
 
-                     _SYC(Sub() NodoScript.Consola.Escribir($"{vbNewLine}Termina En: '{BasedeDatos}'", False))
+                     _SYC(Sub() NodoScript.Consola.Escribir($"{vbNewLine}Termina En: '{tiempo}'", False))
                  Catch ex As Exception
                      NodoScript.Consola.E(ex.Message, True)
-                     _SYC(Sub() NodoScript.Consola.Escribir($"{vbNewLine}Termina En: '{BasedeDatos}'", False))
+                     _SYC(Sub() NodoScript.Consola.Escribir($"{vbNewLine}Termina En: '{tiempo}'", False))
                  Finally
                      _SYC(Sub() Habilitado = True)
                      _SYC(Sub() NodoScript.Consola.Escribir("----------------------------------------", False))

@@ -51,8 +51,8 @@ Public Class vnaEditarVariables
 
     Private Sub btnAñadir_Click(sender As Object, e As RoutedEventArgs)
         ' A new variable is always Sql, named "Nuevo", and is not selected.
-        Dim VarS As New NodoScriptVariable(Script, NodoScriptVariable.TipoVariable.Sql, "Nuevo")
-        Script.Variables.Add(VarS)
+        Dim variable As New NodoScriptVariable(Script, NodoScriptVariable.TipoVariable.Sql, "Nuevo")
+        Script.Variables.Add(variable)
         _NCP("ElementoSeleccionado")
     End Sub
 
@@ -64,15 +64,15 @@ Public Class vnaEditarVariables
     End Sub
 
     Private Sub icVariables_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        Dim itemR1 As NodoScriptVariable = If(e.RemovedItems.Count > 0, e.RemovedItems.Item(0), Nothing)
-        Dim itemA1 As NodoScriptVariable = If(e.AddedItems.Count > 0, e.AddedItems.Item(0), Nothing)
+        Dim itemQuitado As NodoScriptVariable = If(e.RemovedItems.Count > 0, e.RemovedItems.Item(0), Nothing)
+        Dim itemAgregado As NodoScriptVariable = If(e.AddedItems.Count > 0, e.AddedItems.Item(0), Nothing)
         ' The old variable takes the editor text before the new one is loaded. The reverse order
         ' would copy the new variable's text into the old one.
-        If Not itemR1 Is Nothing Then
-            itemR1.Instruccion = editor.Text
+        If Not itemQuitado Is Nothing Then
+            itemQuitado.Instruccion = editor.Text
         End If
-        If Not itemA1 Is Nothing Then
-            editor.Text = itemA1.Instruccion
+        If Not itemAgregado Is Nothing Then
+            editor.Text = itemAgregado.Instruccion
         End If
         _NCP("ElementoSeleccionado")
     End Sub
