@@ -278,10 +278,9 @@ Public Class BaseDatos
     End Function
 
     ''' <summary>
-    ''' The default 1 equals CommandType.Text. The connection is opened for this call and closed
-    ''' after it, even when the statement fails.
+    ''' The connection is opened for this call and closed after it, even when the statement fails.
     ''' </summary>
-    Public Function EjecutarComando(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As Integer
+    Public Function EjecutarComando(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = CommandType.Text) As Integer
         Conectar()
         Dim r As Integer = 0
 
@@ -296,7 +295,7 @@ Public Class BaseDatos
         Return r
     End Function
 
-    Public Function EjecutarEscalar(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As Object
+    Public Function EjecutarEscalar(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = CommandType.Text) As Object
         Conectar()
         Dim r As Object = Nothing
 
@@ -314,7 +313,7 @@ Public Class BaseDatos
     ''' <summary>
     ''' The connection is left open because the returned reader still reads from it.
     ''' </summary>
-    Public Function EjecutarLector(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As Data.Common.DbDataReader
+    Public Function EjecutarLector(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = CommandType.Text) As Data.Common.DbDataReader
         Conectar()
         ' Se crea el comando para el tipo de consultas.
         Dim comm = Comando(sql, parametros, tipoComando)
@@ -323,7 +322,7 @@ Public Class BaseDatos
         Return comm.ExecuteReader()
     End Function
 
-    Public Function CrearTablaMemoria(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = 1) As DataTable
+    Public Function CrearTablaMemoria(sql As String, Optional parametros As Object = Nothing, Optional tipoComando As Integer = CommandType.Text) As DataTable
         Conectar()
         ' Se crea el comando para el tipo de consultas.
         Dim dtb As New DataTable()

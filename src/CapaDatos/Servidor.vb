@@ -195,8 +195,6 @@ Public Class Servidor
                 Dim comm As New SqlClient.SqlCommand(strSql, conx)
                 Dim reader As SqlClient.SqlDataReader = comm.ExecuteReader
                 While reader.Read
-                    Dim g = From bdi In BasesDatos Where UCase(bdi.Nombre) = UCase(reader("name"))
-
                     Dim bd As New BaseDatos(Me, BaseDatos.TipoBaseDatos.MSSqlServer, reader("name"), reader("name"))
                 End While
                 conx.Close()
@@ -213,9 +211,7 @@ Public Class Servidor
             ' becomes the key "SRV_SQLEXPRESS". CreateSubKey opens the key if it already exists.
             Registro = Application.RegistroServidoresBD.CreateSubKey(Nombre.Replace("\", "_"))
         End If
-        Dim reTipo As Integer
-        reTipo = If(Me.Tipo = TipoServidor.MSAccess, 0, 1)
-        Registro.SetValue("tipo", reTipo)
+        Registro.SetValue("tipo", If(Me.Tipo = TipoServidor.MSAccess, 0, 1))
         Registro.SetValue("confianza", Confianza)
         If Nombre IsNot Nothing Then
             Registro.SetValue("nombre", Nombre)
@@ -227,8 +223,7 @@ Public Class Servidor
 
         ' An empty password is not written, so any previously stored value is kept.
         If Not String.IsNullOrEmpty(Contrasena) Then
-            Dim claveCifrada As String = Application.CifrarCadena(Contrasena)
-            Registro.SetValue("contraseña", claveCifrada)
+            Registro.SetValue("contraseña", Application.CifrarCadena(Contrasena))
         End If
 
         ' Database subkeys are written after the server key exists, because they live under it.
@@ -286,8 +281,7 @@ Public Class Tabla
         Return tablas.Rows.Count > 0
     End Function
     Public Function Consulta() As Consulta
-        Dim consl As New Consulta(Me)
-        Return consl
+        Return New Consulta(Me)
     End Function
 
 End Class

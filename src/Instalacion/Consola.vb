@@ -19,9 +19,9 @@ Public Class Consola
             Dim tsb As New StringBuilder
             ' Only the Minutes component of the TimeSpan is shown, so hours are dropped: 1h 2m
             ' 3.004s prints "002m 03s 004ms".
-            tsb.Append(Format(Int(Me.Medidor.Elapsed.Minutes), "000m "))
-            tsb.Append(Format(Int(Me.Medidor.Elapsed.Seconds), "00s "))
-            tsb.Append(Format(Int(Me.Medidor.Elapsed.Milliseconds), "000ms"))
+            tsb.Append(Format(Me.Medidor.Elapsed.Minutes, "000m "))
+            tsb.Append(Format(Me.Medidor.Elapsed.Seconds, "00s "))
+            tsb.Append(Format(Me.Medidor.Elapsed.Milliseconds, "000ms"))
             Return tsb.ToString
         End Get
     End Property

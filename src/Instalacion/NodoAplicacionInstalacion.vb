@@ -131,8 +131,7 @@ Namespace Instalacion
                 ElseIf BProgreso = 0 Then
                     Return 0
                 Else
-                    Dim porcen = BProgreso / BTamaño
-                    Return porcen
+                    Return BProgreso / BTamaño
                 End If
             End Get
         End Property
@@ -222,8 +221,7 @@ Namespace Instalacion
             Dim carpetas() = content.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             carpetas = carpetas.Where(Function(n) n.StartsWith("ver_")).ToArray
             For Each version As String In carpetas
-                Dim k = New With {.directorio = version, .nombre = version.Substring(4, version.Length - 4)}
-                Me.Versiones.Add(k)
+                Me.Versiones.Add(New With {.directorio = version, .nombre = version.Substring(4, version.Length - 4)})
             Next
         End Sub
 
@@ -289,7 +287,7 @@ Namespace Instalacion
             default_stream.Close()
             read_stream.Close()
 
-            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
+            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of XmlElement).Where(Function(ele) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
 
             Me.Aplicacion.CargarXml(elementoAplicacion)
 
@@ -325,7 +323,7 @@ Namespace Instalacion
             default_stream.Close()
             read_stream.Close()
 
-            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of Object).Select(Function(ele As XmlElement) ele).Where(Function(ele As XmlElement) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
+            Dim elementoAplicacion As XmlElement = doc.GetElementsByTagName("Aplicacion").Cast(Of XmlElement).Where(Function(ele) ele.GetAttribute("Nombre") = Me.Aplicacion.Nombre).FirstOrDefault
 
             Me.Aplicacion.CargarXml(elementoAplicacion)
 

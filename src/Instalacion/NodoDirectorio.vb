@@ -32,10 +32,6 @@ Namespace Instalacion
             Next
             For Each f As IO.FileInfo In directorioActual.GetFiles
 
-                Dim nombreArchivo As String = ""
-
-                nombreArchivo = IO.Path.GetFileNameWithoutExtension(f.FullName)
-
                 Dim sf As New NodoArchivo(aplicacionNodo, Me, f.Name)
                 sf.RutaLocal = f.fullname
                 sf.Tamaño = f.Length

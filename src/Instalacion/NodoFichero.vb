@@ -28,14 +28,13 @@ Namespace Instalacion
                 Dim directorio = DirectCast(Me, NodoDirectorio)
                 ' The folder gets its own entry ending in "/", so an empty folder still appears in
                 ' the archive.
-                Dim entrada = zip.CreateEntry(String.Format("{0}/", rutaCompleta))
+                zip.CreateEntry(String.Format("{0}/", rutaCompleta))
                 For Each n As NodoFichero In directorio.Ficheros
                     n.Archivar(zip, String.Format("{0}/", rutaCompleta))
                 Next
             End If
 
             If TypeOf Me Is NodoArchivo Then
-                Dim archivo = DirectCast(Me, NodoArchivo)
                 Dim entrada = zip.CreateEntry(rutaCompleta, CompressionLevel.Optimal)
                 Using aep As IO.Stream = entrada.Open()
                     ' Reads from RutaLocal, so it must be set. CargarDirectorio sets it, but nodes
@@ -111,7 +110,7 @@ Namespace Instalacion
                 elemento.SetAttribute("Build", app.Build)
                 elemento.SetAttribute("Obligada", app.Obligada)
                 ' The Scripts element is added before any folder or file children.
-                elemento.AppendChild(NodoScript.XMLScripts(DirectCast(Me, NodoAplicacion), xmlDocument))
+                elemento.AppendChild(NodoScript.XMLScripts(app, xmlDocument))
             End If
 
             If TypeOf Me Is NodoDirectorio Then

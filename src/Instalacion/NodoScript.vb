@@ -70,11 +70,11 @@ Namespace Instalacion
         ''' </summary>
         Public Function Parametros(baseDatos As BaseDatos, despachador As Dispatcher) As Object()
             NodoScriptVariable.BaseDatosActual = baseDatos
-            Me.Consola.Despachador = despachador
+            Consola.Despachador = despachador
 
             Dim predeterminados As Object() = {
                 New With {.Nombre = "RTE", .Valor = Me},
-                New With {.Nombre = "CLA", .Valor = Me.Consola},
+                New With {.Nombre = "CLA", .Valor = Consola},
                 New With {.Nombre = "BD", .Valor = baseDatos}
             }
 
@@ -118,7 +118,7 @@ Namespace Instalacion
             NodoScript.Consola.Medidor.Restart()
 
             Try
-                Dim resultado = fuente.Execute(ambiente)
+                fuente.Execute(ambiente)
             Catch ex As Exception
                 exc = ex
             End Try
@@ -129,9 +129,9 @@ Namespace Instalacion
             Dim r_tiempo As New StringBuilder
             ' Only the Minutes component is shown, so hours are dropped. 75.25 s gives "1m 15s
             ' 250ms".
-            r_tiempo.Append(Format(Convert.ToInt32(sw.Elapsed.Minutes), "##0m "))
-            r_tiempo.Append(Format(Convert.ToInt32(sw.Elapsed.Seconds), "#0s "))
-            r_tiempo.Append(Format(Convert.ToInt32(sw.Elapsed.Milliseconds), "##0ms"))
+            r_tiempo.Append(Format(sw.Elapsed.Minutes, "##0m "))
+            r_tiempo.Append(Format(sw.Elapsed.Seconds, "#0s "))
+            r_tiempo.Append(Format(sw.Elapsed.Milliseconds, "##0ms"))
             Return r_tiempo.ToString
 
         End Function

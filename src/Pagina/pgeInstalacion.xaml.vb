@@ -152,7 +152,7 @@ Namespace Pagina
 
                                             Catch ex As Exception
                                                 'Mensaje de error
-                                                Me._SYC(Sub() aplicacion.Errores.Add([String].Format("{0}", ex.Message)))
+                                                Me._SYC(Sub() aplicacion.Errores.Add(ex.Message))
                                             End Try
                                         Next
 

@@ -49,7 +49,7 @@ Public Class vnaArchivo
             ' Only the first Access server is used. With none, the binding receives Nothing.
             Dim servidorAccess = CapaDatos.Servidor.ServidoresBD.Where(Function(s) s.Tipo = CapaDatos.Servidor.TipoServidor.MSAccess).FirstOrDefault
             If servidorAccess Is Nothing Then Return Nothing
-            Return New ObjectModel.ObservableCollection(Of BaseDatos)(servidorAccess.BasesDatos.Select(Function(b) b).ToList())
+            Return New ObjectModel.ObservableCollection(Of BaseDatos)(servidorAccess.BasesDatos)
         End Get
     End Property
 
@@ -63,7 +63,7 @@ Public Class vnaArchivo
             ' on each read.
             For Each servidorBD In CapaDatos.Servidor.ServidoresBD
                 If servidorBD.Tipo = CapaDatos.Servidor.TipoServidor.MSAccess Then Continue For
-                lista.AddRange(servidorBD.BasesDatos.ToArray)
+                lista.AddRange(servidorBD.BasesDatos)
             Next
             Return New ObjectModel.ObservableCollection(Of BaseDatos)(lista)
         End Get

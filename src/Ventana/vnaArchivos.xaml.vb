@@ -54,7 +54,6 @@ Partial Public Class vnaArchivos
         For Each archivo In aplicacion.Archivos
           If archivo.RC Then
             Dim registroHelper As New RegistrationHelper
-            Dim carpeta = Path.GetDirectoryName(archivo.ArchivoLocal)
             ' The COM+ application takes the file name without its extension, e.g. "C:\X\Comp.dll"
             ' gives "Comp". An existing application with that name is reused.
             Dim app = Path.GetFileNameWithoutExtension(archivo.ArchivoLocal)
