@@ -137,7 +137,7 @@ Public Class vnaArchivo
     End Sub
 
     Private Sub btnScriptsExportar_Click(sender As Object, e As RoutedEventArgs)
-        '3. Exportar todos los scripts disponsbeles
+        'Exportar todos los scripts disponibles
         If Aplicacion Is Nothing Then Exit Sub
         If Aplicacion.DirectorioScripts Is Nothing Then Exit Sub
         If Aplicacion.DirectorioScripts.Ficheros.Count < 1 Then Exit Sub
@@ -151,7 +151,7 @@ Public Class vnaArchivo
     End Sub
 
     Private Sub btnScriptsImportar_Click(sender As Object, e As RoutedEventArgs)
-        '2. Leer el XML
+        'Leer el XML
         Dim ofd As New Forms.OpenFileDialog
         If ofd.ShowDialog() = Forms.DialogResult.OK Then
             Dim xmlDocument As New XmlDocument
@@ -183,7 +183,7 @@ Public Class vnaArchivo
                                                     Using outFile As New FileStream(CStr(archivo), FileMode.Create)
                                                         Using zip As New ZipArchive(outFile, ZipArchiveMode.Create)
 
-                                                            '1. Fabricar el archivo XML principal a todas las aplicaciones
+                                                            'Fabricar el archivo XML principal a todas las aplicaciones
                                                             Dim config As New XmlDocument
                                                             Dim Instalador As XmlElement = config.CreateElement("Instalador")
                                                             config.AppendChild(Instalador)
