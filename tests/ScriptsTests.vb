@@ -10,7 +10,7 @@ Public Class ScriptsTests
         Dim conVariables As New NodoScript(origen, origen, "Clientes", 3, "CLA.I(VAR_total.Escalar())")
         conVariables.Variables.Add(New NodoScriptVariable(conVariables, NodoScriptVariable.TipoVariable.Python, "total", "select count(*) from clientes"))
         origen.DirectorioScripts.Ficheros.Add(conVariables)
-        origen.DirectorioScripts.Ficheros.Add(New NodoScript(origen, origen, "Limpiar", NodoScript.TipoScript.SQL, "delete from temporal"))
+        origen.DirectorioScripts.Ficheros.Add(New NodoScript(origen, origen, "Limpiar", NodoScript.TipoScript.TSQL, "delete from temporal"))
 
         Dim documento As New XmlDocument
         documento.AppendChild(NodoScript.XMLScripts(origen, documento))

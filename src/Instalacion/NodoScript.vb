@@ -8,7 +8,6 @@ Namespace Instalacion
         Inherits NodoArchivo
 
         Public Enum TipoScript
-            SQL = 1
             TSQL = 1
             Powershell = 2
         End Enum
