@@ -255,18 +255,18 @@ Namespace Instalacion
             Me.Aplicacion.Instalacion.BTamaño = tamañoZip()
             Me.Aplicacion.Instalacion.BProgreso = 0
             Dim carpetaVersion As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
-            Dim FSRequest As WebRequest = Nothing
+            Dim request As WebRequest = Nothing
             If servidorActual.Tipo = Servidor.TipoServidor.Http Then
                 Dim direccion As String = $"http://{servidorActual.Url}:{servidorActual.PuertoHttp}/instalador/repositorio/{NombreFTP}/{carpetaVersion}"
-                FSRequest = WebRequest.Create(direccion)
-                FSRequest.Method = "GET"
+                request = WebRequest.Create(direccion)
+                request.Method = "GET"
             Else
                 Dim direccion As String = $"ftp://{servidorActual.Url}:{servidorActual.PuertoFtp}/{NombreFTP}/{carpetaVersion}/Instalador.zrt"
-                FSRequest = WebRequest.Create(direccion)
-                FSRequest.Method = "RETR"
-                FSRequest.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
+                request = WebRequest.Create(direccion)
+                request.Method = "RETR"
+                request.Credentials = New NetworkCredential(servidorActual.Usuario, servidorActual.Contraseña)
             End If
-            Dim response As WebResponse = FSRequest.GetResponse()
+            Dim response As WebResponse = request.GetResponse()
             Dim responseStream As Stream = response.GetResponseStream()
             Dim memStream As New MemoryStream
             Dim b As Integer = responseStream.ReadByte
@@ -298,10 +298,10 @@ Namespace Instalacion
         'Version Provisional
         Public Function _DescargarZip(servidor As String, usuario As String, contraseña As String) As ZipArchive
             Dim carpetaVersion As String = If(Me.VersionSeleccionada Is Nothing, "defecto", $"ver_{Me.VersionSeleccionada.nombre}")
-            Dim FSRequest As WebRequest = WebRequest.Create($"ftp://{servidor}/{NombreFTP}/{carpetaVersion}/Instalador.zrt")
-            FSRequest.Method = "RETR"
-            FSRequest.Credentials = New NetworkCredential(usuario, contraseña)
-            Dim response As WebResponse = FSRequest.GetResponse()
+            Dim request As WebRequest = WebRequest.Create($"ftp://{servidor}/{NombreFTP}/{carpetaVersion}/Instalador.zrt")
+            request.Method = "RETR"
+            request.Credentials = New NetworkCredential(usuario, contraseña)
+            Dim response As WebResponse = request.GetResponse()
             Dim responseStream As Stream = response.GetResponseStream()
             Dim memStream As New MemoryStream
             Me.Aplicacion.Instalacion.BProgreso = 0

@@ -32,10 +32,10 @@ Namespace Instalacion
             Next
             For Each f As IO.FileInfo In directorioActual.GetFiles
 
-                Dim sf As New NodoArchivo(aplicacionNodo, Me, f.Name)
-                sf.RutaLocal = f.fullname
-                sf.Tamaño = f.Length
-                Ficheros.Add(sf)
+                Dim subArchivo As New NodoArchivo(aplicacionNodo, Me, f.Name)
+                subArchivo.RutaLocal = f.fullname
+                subArchivo.Tamaño = f.Length
+                Ficheros.Add(subArchivo)
 
                 ' Compares case-insensitively against "<Nombre>.exe". Only that file sets the
                 ' version.

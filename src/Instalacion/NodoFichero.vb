@@ -36,12 +36,12 @@ Namespace Instalacion
 
             If TypeOf Me Is NodoArchivo Then
                 Dim entrada = zip.CreateEntry(rutaCompleta, CompressionLevel.Optimal)
-                Using aep As IO.Stream = entrada.Open()
+                Using flujoEntrada As IO.Stream = entrada.Open()
                     ' Reads from RutaLocal, so it must be set. CargarDirectorio sets it, but nodes
                     ' built from XML do not.
                     Using fs As IO.FileStream = IO.File.OpenRead(Me.RutaLocal)
-                        fs.CopyTo(aep)
-                        aep.Flush()
+                        fs.CopyTo(flujoEntrada)
+                        flujoEntrada.Flush()
                     End Using
                 End Using
                 ' Fires once per file and never for folders, so the number of calls matches

@@ -81,8 +81,8 @@ Partial Public Class vnaBasesDatos
       If vna.ShowDialog Then
         ' Names are compared case-insensitively. A duplicate throws and is shown by the Catch
         ' below.
-        Dim ser = (From x In Servidor.ServidoresBD Where UCase(x.Nombre) = UCase(vna.Servidor)).FirstOrDefault
-        If ser IsNot Nothing Then Throw New Exception(String.Format("El servidor {0}, ya existe!", vna.Servidor))
+        Dim existente = (From x In Servidor.ServidoresBD Where UCase(x.Nombre) = UCase(vna.Servidor)).FirstOrDefault
+        If existente IsNot Nothing Then Throw New Exception(String.Format("El servidor {0}, ya existe!", vna.Servidor))
 
         Dim nuevoServidor As Servidor
         If vna.Confianza Then
