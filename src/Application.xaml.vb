@@ -108,8 +108,8 @@ Class Application
                         .Url = "datos-central.example",
                         .Usuario = "usuario_remoto",
                         .Contraseña = "<CONTRASEÑA_SERVIDOR_PRINCIPAL>",
-                        .PuertoFtp = "8400",
-                        .PuertoHttp = "10000"
+                        .PuertoFtp = 8400,
+                        .PuertoHttp = 10000
                         },
                     New Servidor With {
                         .Nombre = "Servidor Alterno",
